@@ -268,7 +268,7 @@ Public Class clsReDispense
             For i As Integer = 0 To pgrdReDispense.ColumnCount - 1
                 With pgrdReDispense
                     Select Case .Columns(i).DataPropertyName
-                        Case "presDtl_brand", "presDtl_unit", "presDtl_raw_qty", "presDtl_qty", "presDtl_remark"
+                        Case "presDtl_brand_tc", "presDtl_brand_sc", "presDtl_brand_en", "presDtl_unit_tc", "presDtl_unit_sc", "presDtl_unit_en", "presDtl_raw_qty", "presDtl_qty", "presDtl_remark"
                             .Columns(i).DefaultCellStyle.SelectionForeColor = cSelectForeColor
                     End Select
 
