@@ -9,7 +9,7 @@ Public Class clsDB
     Private ReadOnly mErrorLog As New DLL_Error_Log.clsErrorLog
     Private ReadOnly mDataSet As DataSet
 
-    Public Shared ReadOnly Property ConnectionString As String
+    Private Shared ReadOnly Property ConnectionString As String
         Get
             Dim sSetting As String = Environment.GetEnvironmentVariable("REDISPENSE_DB")
             Return IIf(String.IsNullOrEmpty(sSetting), "Server=localhost;Database=tcma;User ID=tcma;Password=tcma;CharacterSet=utf8mb4", sSetting)

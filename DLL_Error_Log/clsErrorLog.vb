@@ -4,16 +4,10 @@
 ''' </summary>
 Public Class clsErrorLog
 
-    Public Shared ReadOnly Property LogFile As String
-        Get
-            Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DLL_Error_Log.txt")
-        End Get
-    End Property
-
     Public Sub errLog(ByVal ex As Exception, ByVal psRemark As String)
 
         SyncLock GetType(clsErrorLog)
-            File.AppendAllText(LogFile, Now.ToString("yyyy/MM/dd HH:mm:ss") & " " & psRemark & vbCrLf & ex.ToString & vbCrLf & vbCrLf)
+            File.AppendAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DLL_Error_Log.txt"), Now.ToString("yyyy/MM/dd HH:mm:ss") & " " & psRemark & vbCrLf & ex.ToString & vbCrLf & vbCrLf)
         End SyncLock
 
     End Sub

@@ -33,23 +33,17 @@ Public Class clsSQL
         Return clsDB.sWithParams("SELECT * FROM pres_detail WHERE pres_id IN (" & sIDs & ") ORDER BY pres_id, presDtl_order", oIDs)
     End Function
 
-    Public ReadOnly Property redispense_getFunctionInfo As String
-        Get
-            Return "SELECT * FROM function_info ORDER BY func_id"
-        End Get
-    End Property
+    Public Function redispense_getFunctionInfo() As String
+        Return "SELECT * FROM function_info ORDER BY func_id"
+    End Function
 
-    Public ReadOnly Property redispense_getItemBrand As String
-        Get
-            Return "SELECT DISTINCT herb_brand FROM herb ORDER BY herb_brand"
-        End Get
-    End Property
+    Public Function redispense_getItemBrand() As String
+        Return "SELECT DISTINCT herb_brand FROM herb ORDER BY herb_brand"
+    End Function
 
-    Public ReadOnly Property redispense_GetItemUnit As String
-        Get
-            Return "SELECT DISTINCT herb_pres_unit FROM herb ORDER BY herb_pres_unit"
-        End Get
-    End Property
+    Public Function redispense_GetItemUnit() As String
+        Return "SELECT DISTINCT herb_pres_unit FROM herb ORDER BY herb_pres_unit"
+    End Function
 
     ''' <summary>
     ''' Items with the stock of the clinic where staff sStaffNo works. iOrder 1 sorts by Chinese

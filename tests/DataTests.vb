@@ -109,8 +109,8 @@ Public Class DataTests
 
     <Fact>
     Public Sub J8_SavesRegistrationOnCallersConnection()
+        Execute("DELETE FROM registration WHERE reg_id = @p0", "R900001")
         Dim dbSave As New clsDB
-        dbSave.bExNonQuery(clsDB.sWithParams("DELETE FROM registration WHERE reg_id = @p0", "R900001"), True, "", "tcma")
         Dim rd As New clsReDispense("tc", 0)
         Assert.True(rd.saveReg("PAT001", "R900001", "S001", "陳大文", "陈大文", "Chan Tai Man", "admin", #12/15/2026 10:30:00 AM#, dbSave))
 

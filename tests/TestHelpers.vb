@@ -9,6 +9,10 @@ Public MustInherit Class SampleDataTest
         Assert.True(New clsDB().bExNonQuery(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sample.sql")), True, "", "tcma"))
     End Sub
 
+    Protected Shared Sub Execute(ByVal psSQL As String, ByVal ParamArray poValues() As Object)
+        Assert.True(New clsDB().bExNonQuery(clsDB.sWithParams(psSQL, poValues), True, "", "tcma"))
+    End Sub
+
     Protected Shared Function Query(ByVal psSQL As String, ByVal ParamArray poValues() As Object) As DataTable
         Return New clsDB(clsDB.sWithParams(psSQL, poValues)).DataTable
     End Function
