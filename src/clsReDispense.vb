@@ -290,8 +290,8 @@ Public Class clsReDispense
 
         Try
 
-            ' Any exception falls through to the end and returns False, the Boolean default. A
-            ' failed query therefore reads the same as having no prescription info.
+            ' A failed query is thrown on to the caller, so it does not read as having no
+            ' prescription info.
             Dim dv As DataView = New DLL_Connection.clsDB(clsSQL.redispense_readPatConsultInfo(psPatID)).DataView
 
             If dv.Count > 0 Then
@@ -301,7 +301,7 @@ Public Class clsReDispense
             End If
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Function
@@ -377,8 +377,8 @@ Public Class clsReDispense
                 piDispense = pdvItemList(0).Item("herb_type")
                 'Use new column for unit
                 psItemUnit = pdvItemList(0).Item("herb_pres_unit")
-                ' The filter is cleared in both branches, so the shared view goes back to the
-                ' caller unfiltered.
+                ' The filter is cleared in both branches and on an error, so the shared view goes
+                ' back to the caller unfiltered.
                 pdvItemList.RowFilter = ""
             Else
                 psItemNo = ""
@@ -389,13 +389,14 @@ Public Class clsReDispense
             Return psItemNo
 
         Catch ex As Exception
+            pdvItemList.RowFilter = ""
             Return ""
         End Try
 
     End Function
 
     ''' <summary>
-    ''' No Try here, so query errors reach the caller, unlike the read functions above.
+    ''' No Try here, so query errors reach the caller, unlike readPresInfo and readPresDetail above.
     ''' </summary>
     Public Function RefreshFunction() As DataView
 
