@@ -2,7 +2,7 @@ Public Class ConnectionTests
     Inherits SampleDataTest
 
     <Fact>
-    Public Sub J7_IssuesNextFreeIDsSkippingTakenOnes()
+    Public Sub IssuesNextFreeIDsSkippingTakenOnes()
         For Each sKey As String In {"reg_id", "consult_id", "pay_id"}
             Execute("UPDATE primary_key SET pk_value = @p1 WHERE pk_name = @p0", sKey, 900001)
         Next

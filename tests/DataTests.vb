@@ -16,7 +16,7 @@ Public Class DataTests
     End Function
 
     <Fact>
-    Public Sub J2_FindsPatientPrescriptionsAndDetails()
+    Public Sub FindsPatientPrescriptionsAndDetails()
         Dim rd As New clsReDispense("tc", 0)
         Assert.True(rd.isExistPatPresInfo("PAT001"))
         Assert.False(rd.isExistPatPresInfo("PAT002"))
@@ -35,7 +35,7 @@ Public Class DataTests
     End Sub
 
     <Fact>
-    Public Sub J4_LoadsItemsAndFindsItemByNameAndBrand()
+    Public Sub LoadsItemsAndFindsItemByNameAndBrand()
         Dim rd As New clsReDispense("tc", 0)
         Dim dvItems As DataView = rd.RefreshItemList(0, 0, "S001")
         Assert.Equal("H001", dvItems(0)("herb_id"))
@@ -54,7 +54,7 @@ Public Class DataTests
     End Sub
 
     <Fact>
-    Public Sub J5_LoadsLookUpLists()
+    Public Sub LoadsLookUpLists()
         Dim rd As New clsReDispense("tc", 0)
         Assert.Equal({"農本方", "一方", "農本方"}, rd.RefresColumnBrand())
         Assert.Equal({"一方", "農本方"}, rd.GetColumBrand())
@@ -66,7 +66,7 @@ Public Class DataTests
     End Sub
 
     <Fact>
-    Public Sub J6_RecordsAppliedCountsWithinLimitAndSkipsClosedPrescriptions()
+    Public Sub RecordsAppliedCountsWithinLimitAndSkipsClosedPrescriptions()
         Dim rd As New clsReDispense("tc", 0)
         rd.GetPreviewReDisp("PAT001")
         Dim dtApplied As DataTable = Applied({"C001-P01", 3}, {"C001-P02", 4}, {"C001-P03", 9}, {"C001-P04", 9})
@@ -80,7 +80,7 @@ Public Class DataTests
     End Sub
 
     <Fact>
-    Public Sub J6_RefusesPastLimitInCallersLanguage()
+    Public Sub RefusesPastLimitInCallersLanguage()
         Dim rd As New clsReDispense("en", 0) With {.ItemEngName = "lt"}
         rd.GetPreviewReDisp("PAT001")
         Dim bResult As Boolean = True
@@ -91,7 +91,7 @@ Public Class DataTests
     End Sub
 
     <Fact>
-    Public Sub J6_ByPositionAddsPresDayAndRefusesPastLimit()
+    Public Sub ByPositionAddsPresDayAndRefusesPastLimit()
         Dim rd As New clsReDispense("sc", 0)
         rd.GetPreviewReDisp("PAT001")
         Assert.True(rd.ValidateReDispContent(rd.RefreshPresDetail("C001"), rd.RefreshPresList("C001"), "PAT001", "C001", Nothing, New clsDB))
@@ -108,7 +108,7 @@ Public Class DataTests
     End Sub
 
     <Fact>
-    Public Sub J8_SavesRegistrationOnCallersConnection()
+    Public Sub SavesRegistrationOnCallersConnection()
         Execute("DELETE FROM registration WHERE reg_id = @p0", "R900001")
         Dim dbSave As New clsDB
         Dim rd As New clsReDispense("tc", 0)
@@ -120,7 +120,7 @@ Public Class DataTests
     End Sub
 
     <Fact>
-    Public Sub J9_FillsPhysicianComboWithBlankFirst()
+    Public Sub FillsPhysicianComboWithBlankFirst()
         Dim rd As New clsReDispense("sc", 0)
         Dim cmb As New ComboBox With {.BindingContext = New BindingContext}
         rd.refreshCMP(cmb)

@@ -16,7 +16,7 @@ Public Class GridTests
     End Function
 
     <Fact>
-    Public Sub J1_LaysOutTcGridWithListsAndShowsBoundDetails()
+    Public Sub LaysOutTcGridWithListsAndShowsBoundDetails()
         Dim grd As DataGridView = LayOut("tc", "0")
 
         Assert.Equal("presDtl_name_tc=名稱", VisibleNames(grd))
@@ -40,7 +40,7 @@ Public Class GridTests
     <InlineData("en", "py", False, "presDtl_name_en_py=Name")>
     <InlineData("en", "", False, "")>
     <InlineData("tc", "", True, "presDtl_name_sc=名称")>
-    Public Sub J1_NameColumnAndCaptionFollowLayout(ByVal psLang As String, ByVal psItemEngName As String, ByVal pbChina As Boolean, ByVal psVisible As String)
+    Public Sub NameColumnAndCaptionFollowLayout(ByVal psLang As String, ByVal psItemEngName As String, ByVal pbChina As Boolean, ByVal psVisible As String)
         Dim grd As DataGridView = LayOut(psLang, "0", psItemEngName, pbChina)
 
         Assert.Equal(psVisible, VisibleNames(grd))
@@ -48,7 +48,7 @@ Public Class GridTests
     End Sub
 
     <Fact>
-    Public Sub J1_PsTypeChoosesRemarkAndExpensiveColumns()
+    Public Sub PsTypeChoosesRemarkAndExpensiveColumns()
         Dim grdHidden As DataGridView = LayOut("en", "0", "lt")
         Assert.False(grdHidden.Columns("presDtl_remark").Visible)
         Assert.IsType(Of DataGridViewTextBoxColumn)(grdHidden.Columns("presDtl_remark"))
@@ -67,7 +67,7 @@ Public Class GridTests
     End Sub
 
     <Fact>
-    Public Sub J3_MovesPrescriptionsToNewConsultation()
+    Public Sub MovesPrescriptionsToNewConsultation()
         Dim rd As New clsReDispense("tc", 0)
         Dim dv As DataView = rd.RefreshPresList("C001")
         rd.replacePresAndConsultID("C002", dv)
@@ -75,7 +75,7 @@ Public Class GridTests
     End Sub
 
     <Fact>
-    Public Sub J10_TotalsDetailCosts()
+    Public Sub TotalsDetailCosts()
         Dim rd As New clsReDispense("tc", 0)
         Assert.Equal(53.5, rd.CalTotalCost(rd.RefreshPresDetail("C001").Table))
     End Sub
