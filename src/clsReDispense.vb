@@ -216,8 +216,8 @@ Public Class clsReDispense
                         ' The English item name shown follows psItemEngName. "lt" shows the en_lt
                         ' column and "py" the en_py column; any other value leaves both flags
                         ' False.
-                        clsOther.addColumn(pgrdReDispense, "Name", "presDtl_name_en_lt", 110, 0, IIf(psItemEngName.Equals("lt"), True, False), True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
-                        clsOther.addColumn(pgrdReDispense, "Name", "presDtl_name_en_py", 110, 0, IIf(psItemEngName.Equals("py"), True, False), True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                        clsOther.addColumn(pgrdReDispense, "Name", "presDtl_name_en_lt", 110, 0, psItemEngName.Equals("lt"), True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
+                        clsOther.addColumn(pgrdReDispense, "Name", "presDtl_name_en_py", 110, 0, psItemEngName.Equals("py"), True, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, Nothing)
 
                         clsOther.addColumn(pgrdReDispense, "Brand", "presDtl_brand_tc", 90, 3, False, False, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, psBrand)
                         clsOther.addColumn(pgrdReDispense, "Brand", "presDtl_brand_sc", 90, 3, False, False, 0, Nothing, DataGridViewContentAlignment.MiddleLeft, psBrand)
@@ -409,7 +409,7 @@ Public Class clsReDispense
     ''' </summary>
     Public Function RefresColumnBrand() As String()
 
-        Dim dvItemBrand As New DataView
+        Dim dvItemBrand As DataView
         Dim sBrand As String()
         Dim drRow As DataRow
 
@@ -444,7 +444,7 @@ Public Class clsReDispense
     ''' </summary>
     Public Function RefreshColumnUnit(ByRef psUnit() As String) As String()
 
-        Dim dvItemUnit As New DataView
+        Dim dvItemUnit As DataView
         Dim drRow As DataRow
 
         'Get Item Unit
@@ -529,8 +529,8 @@ Public Class clsReDispense
     Public Sub GetPreviewReDisp(ByVal psPatID As String)
 
         'Get Redispense Total Times and Redispense
-        dvGetReDispList = New DLL_Connection.clsDB(CStr(clsSQL.redispense_getRedispList(psPatID))).DataView
-        dvGetReDispDtl = New DLL_Connection.clsDB(CStr(clsSQL.redispense_getRedispDtl(psPatID))).DataView
+        dvGetReDispList = New DLL_Connection.clsDB(clsSQL.redispense_getRedispList(psPatID)).DataView
+        dvGetReDispDtl = New DLL_Connection.clsDB(clsSQL.redispense_getRedispDtl(psPatID)).DataView
 
     End Sub
 
@@ -573,8 +573,6 @@ Public Class clsReDispense
             ' call return False.
             dt = dvSaveTime.ToTable(True, "presDtl_name_" & IIf(msLang.Equals("en"), msLang & "_" & msItemEngName, msLang)).Copy
 
-            Dim al As New ArrayList
-            Dim bValidate As Boolean = True
             If Not dtRedispensetable Is Nothing Then
                 For Each row As DataRow In dtRedispensetable.Rows
                     Dim tbReDispList As DataTable = dvGetReDispList.Table.Clone
@@ -626,7 +624,7 @@ Public Class clsReDispense
                                     iRestTimes = iRestTimes + row.Item("new_pres_redispense_times")
                                     ' The stored count becomes old plus requested, so 2 + 3 writes
                                     ' 5. A failed write stops the check at once with False.
-                                    If pdbSave.bExNonQuery(CStr(clsSQL.redispense_updateRedispList(tbReDispList.Select(strReDispList)(currow).Item("pres_id").ToString.Trim, iRestTimes)), True, "", "tcma") = False Then
+                                    If pdbSave.bExNonQuery(clsSQL.redispense_updateRedispList(tbReDispList.Select(strReDispList)(currow).Item("pres_id").ToString.Trim, iRestTimes), True, "", "tcma") = False Then
                                         Return False
                                     End If
 
@@ -687,7 +685,7 @@ Public Class clsReDispense
                                 If Not pdbSave Is Nothing Then
                                     Dim iRestTimes As Integer = IIf(tbReDispList.Select(strReDispList)(currow).Item("pres_redispense_times").ToString.Trim = "", 0, tbReDispList.Select(strReDispList)(currow).Item("pres_redispense_times"))
                                     iRestTimes = iRestTimes + dvPres(i).Item("pres_day")
-                                    If pdbSave.bExNonQuery(CStr(clsSQL.redispense_updateRedispList(tbReDispList.Select(strReDispList)(currow).Item("pres_id").ToString.Trim, iRestTimes)), True, "", "tcma") = False Then
+                                    If pdbSave.bExNonQuery(clsSQL.redispense_updateRedispList(tbReDispList.Select(strReDispList)(currow).Item("pres_id").ToString.Trim, iRestTimes), True, "", "tcma") = False Then
                                         Return False
                                     End If
 
