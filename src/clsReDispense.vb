@@ -414,9 +414,9 @@ Public Class clsReDispense
         Dim drRow As DataRow
 
         'Get Item Brand
-        Dim dbcheckexpbrand As New DLL_Connection.clsDB(clsSQL.redispense_getItemBrand)
-        dvItemBrand = dbcheckexpbrand.DataView
-        Dim dtItemBrand As DataTable = dbcheckexpbrand.DataSet.Tables(0)
+        Dim dbItemBrand As New DLL_Connection.clsDB(clsSQL.redispense_getItemBrand)
+        dvItemBrand = dbItemBrand.DataView
+        Dim dtItemBrand As DataTable = dbItemBrand.DataSet.Tables(0)
         'Normal Herb
         drRow = dtItemBrand.NewRow()
         drRow("herb_brand") = "農本方"
@@ -448,10 +448,10 @@ Public Class clsReDispense
         Dim drRow As DataRow
 
         'Get Item Unit
-        Dim dbcheckexpunit As New DLL_Connection.clsDB(clsSQL.redispense_GetItemUnit)
-        dvItemUnit = dbcheckexpunit.DataView
+        Dim dbItemUnit As New DLL_Connection.clsDB(clsSQL.redispense_GetItemUnit)
+        dvItemUnit = dbItemUnit.DataView
         Dim sUnit() As String
-        Dim dtItemUnit As DataTable = dbcheckexpunit.DataSet.Tables(0)
+        Dim dtItemUnit As DataTable = dbItemUnit.DataSet.Tables(0)
         drRow = dtItemUnit.NewRow()
         drRow("herb_pres_unit") = "錢"
         dtItemUnit.Rows.InsertAt(drRow, 0)
@@ -480,8 +480,8 @@ Public Class clsReDispense
     Public Function RefreshItemBrand() As DataView
 
         'Get Item Brand
-        Dim dbcheckexpbrand As New DLL_Connection.clsDB(clsSQL.redispense_getItemBrand)
-        RefreshItemBrand = dbcheckexpbrand.DataView
+        Dim dbItemBrand As New DLL_Connection.clsDB(clsSQL.redispense_getItemBrand)
+        RefreshItemBrand = dbItemBrand.DataView
 
     End Function
 
@@ -498,8 +498,8 @@ Public Class clsReDispense
     ''' </summary>
     Public Function GetColumBrand() As String()
         'Get Item Brand
-        Dim dbcheckbrand As New DLL_Connection.clsDB(clsSQL.redispense_getItemBrand)
-        Dim dvItemBrand As DataView = dbcheckbrand.DataView
+        Dim dbItemBrand As New DLL_Connection.clsDB(clsSQL.redispense_getItemBrand)
+        Dim dvItemBrand As DataView = dbItemBrand.DataView
         Dim sBrand(dvItemBrand.Count - 1) As String
 
         For i As Integer = 0 To dvItemBrand.Count - 1
@@ -579,25 +579,25 @@ Public Class clsReDispense
                     ' A prescription is eligible only if it is flagged for re-dispense and has
                     ' uses left or no uses recorded yet. It must also have no expiry date, or
                     ' expire today or later. Today is written into the filter as yyyy/MM/dd text.
-                    Dim strReDispList As String = "pres_id = '" & row("apply_pres_id") & "' " _
+                    Dim strReDispFilter As String = "pres_id = '" & row("apply_pres_id") & "' " _
                                 & " AND pres_redispense = 1 AND " _
                                 & " (pres_redispense_times < pres_redispense_total_times or pres_redispense_times is null )" _
                                 & " and (pres_redispense_expiry_date is null or pres_redispense_expiry_date >= '" & Date.Now.ToString("yyyy/MM/dd") & "')"
 
 
-                    Dim drAryTemp() As DataRow = dvGetReDispList.Table.Select(strReDispList)
+                    Dim drAryMatched() As DataRow = dvGetReDispList.Table.Select(strReDispFilter)
 
-                    If drAryTemp.Length > 0 Then
+                    If drAryMatched.Length > 0 Then
 
-                        For currow As Integer = 0 To drAryTemp.Length - 1
+                        For currow As Integer = 0 To drAryMatched.Length - 1
 
-                            If dvGetReDispList.Count > 0 AndAlso dvGetReDispList.Table.Select(strReDispList).ToString.Trim <> "" AndAlso dvGetReDispList.Table.Select(strReDispList)(currow).Item("pres_redispense_total_times").ToString.Trim <> "" Then
-                                Dim iRestTimes As Integer = IIf(dvGetReDispList.Table.Select(strReDispList)(currow).Item("pres_redispense_times").ToString.Trim = "", 0, dvGetReDispList.Table.Select(strReDispList)(currow).Item("pres_redispense_times"))
+                            If dvGetReDispList.Count > 0 AndAlso dvGetReDispList.Table.Select(strReDispFilter).ToString.Trim <> "" AndAlso dvGetReDispList.Table.Select(strReDispFilter)(currow).Item("pres_redispense_total_times").ToString.Trim <> "" Then
+                                Dim iUsedTimes As Integer = IIf(dvGetReDispList.Table.Select(strReDispFilter)(currow).Item("pres_redispense_times").ToString.Trim = "", 0, dvGetReDispList.Table.Select(strReDispFilter)(currow).Item("pres_redispense_times"))
                                 ' Used plus requested may equal the total but not pass it. With
                                 ' used 2 and requested 3, a total of 5 passes and a total of 4 is
                                 ' refused. A blank used count counts as 0. The first refusal shows
                                 ' the message and stops the whole check.
-                                If iRestTimes + row.Item("new_pres_redispense_times") > IIf(dvGetReDispList.Table.Select(strReDispList)(currow).Item("pres_redispense_total_times").ToString.Trim = "", 0, dvGetReDispList.Table.Select(strReDispList)(currow).Item("pres_redispense_total_times")) Then
+                                If iUsedTimes + row.Item("new_pres_redispense_times") > IIf(dvGetReDispList.Table.Select(strReDispFilter)(currow).Item("pres_redispense_total_times").ToString.Trim = "", 0, dvGetReDispList.Table.Select(strReDispFilter)(currow).Item("pres_redispense_total_times")) Then
                                     'Dispense total times exceeded Re-Dispense limit
                                     Select Case msLang
                                         Case "tc"
@@ -613,18 +613,18 @@ Public Class clsReDispense
                                     ' not undone here; the caller decides whether they are kept.
                                     Return False
                                 Else
-                                    tbReDispList.ImportRow(dvGetReDispList.Table.Select(strReDispList)(currow))
+                                    tbReDispList.ImportRow(dvGetReDispList.Table.Select(strReDispFilter)(currow))
                                 End If
                             End If
 
                             If tbReDispList.Rows.Count > 0 Then
 
                                 If Not pdbSave Is Nothing Then
-                                    Dim iRestTimes As Integer = IIf(tbReDispList.Select(strReDispList)(currow).Item("pres_redispense_times").ToString.Trim = "", 0, tbReDispList.Select(strReDispList)(currow).Item("pres_redispense_times"))
-                                    iRestTimes = iRestTimes + row.Item("new_pres_redispense_times")
+                                    Dim iUsedTimes As Integer = IIf(tbReDispList.Select(strReDispFilter)(currow).Item("pres_redispense_times").ToString.Trim = "", 0, tbReDispList.Select(strReDispFilter)(currow).Item("pres_redispense_times"))
+                                    iUsedTimes = iUsedTimes + row.Item("new_pres_redispense_times")
                                     ' The stored count becomes old plus requested, so 2 + 3 writes
                                     ' 5. A failed write stops the check at once with False.
-                                    If pdbSave.bExNonQuery(clsSQL.redispense_updateRedispList(tbReDispList.Select(strReDispList)(currow).Item("pres_id").ToString.Trim, iRestTimes), True, "", "tcma") = False Then
+                                    If pdbSave.bExNonQuery(clsSQL.redispense_updateRedispList(tbReDispList.Select(strReDispFilter)(currow).Item("pres_id").ToString.Trim, iUsedTimes), True, "", "tcma") = False Then
                                         Return False
                                     End If
 
@@ -646,23 +646,23 @@ Public Class clsReDispense
                     ' Prescription IDs are the applied ID, then "-P", then the 1-based row
                     ' position padded to two digits. "C100" with the tenth row gives "C100-P10".
                     ' The row order of pdvPresList must therefore follow the P numbering.
-                    Dim strReDispList As String = "pres_id like '" & psAppliedPresID & "-P" & (i + 1).ToString.PadLeft(2, "0") & "' " _
+                    Dim strReDispFilter As String = "pres_id like '" & psAppliedPresID & "-P" & (i + 1).ToString.PadLeft(2, "0") & "' " _
                                 & " AND pres_redispense = 1 AND " _
                                 & " (pres_redispense_times < pres_redispense_total_times or pres_redispense_times is null )" _
                                 & " and (pres_redispense_expiry_date is null or pres_redispense_expiry_date >= '" & Date.Now.ToString("yyyy/MM/dd") & "')"
 
 
-                    Dim drAryTemp() As DataRow = dvGetReDispList.Table.Select(strReDispList)
+                    Dim drAryMatched() As DataRow = dvGetReDispList.Table.Select(strReDispFilter)
 
-                    If drAryTemp.Length > 0 Then
+                    If drAryMatched.Length > 0 Then
 
-                        For currow As Integer = 0 To drAryTemp.Length - 1
+                        For currow As Integer = 0 To drAryMatched.Length - 1
 
-                            If dvGetReDispList.Count > 0 AndAlso dvGetReDispList.Table.Select(strReDispList).ToString.Trim <> "" AndAlso dvGetReDispList.Table.Select(strReDispList)(currow).Item("pres_redispense_total_times").ToString.Trim <> "" Then
-                                Dim iRestTimes As Integer = IIf(dvGetReDispList.Table.Select(strReDispList)(currow).Item("pres_redispense_times").ToString.Trim = "", 0, dvGetReDispList.Table.Select(strReDispList)(currow).Item("pres_redispense_times"))
+                            If dvGetReDispList.Count > 0 AndAlso dvGetReDispList.Table.Select(strReDispFilter).ToString.Trim <> "" AndAlso dvGetReDispList.Table.Select(strReDispFilter)(currow).Item("pres_redispense_total_times").ToString.Trim <> "" Then
+                                Dim iUsedTimes As Integer = IIf(dvGetReDispList.Table.Select(strReDispFilter)(currow).Item("pres_redispense_times").ToString.Trim = "", 0, dvGetReDispList.Table.Select(strReDispFilter)(currow).Item("pres_redispense_times"))
                                 ' In this mode the dose count in pres_day is what gets added to
                                 ' the used count.
-                                If iRestTimes + dvPres(i).Item("pres_day") > IIf(dvGetReDispList.Table.Select(strReDispList)(currow).Item("pres_redispense_total_times").ToString.Trim = "", 0, dvGetReDispList.Table.Select(strReDispList)(currow).Item("pres_redispense_total_times")) Then
+                                If iUsedTimes + dvPres(i).Item("pres_day") > IIf(dvGetReDispList.Table.Select(strReDispFilter)(currow).Item("pres_redispense_total_times").ToString.Trim = "", 0, dvGetReDispList.Table.Select(strReDispFilter)(currow).Item("pres_redispense_total_times")) Then
                                     'Dispense total times exceeded Re-Dispense limit
                                     Select Case msLang
                                         Case "tc"
@@ -676,16 +676,16 @@ Public Class clsReDispense
                                     End Select
                                     Return False
                                 Else
-                                    tbReDispList.ImportRow(dvGetReDispList.Table.Select(strReDispList)(currow))
+                                    tbReDispList.ImportRow(dvGetReDispList.Table.Select(strReDispFilter)(currow))
                                 End If
                             End If
 
                             If tbReDispList.Rows.Count > 0 Then
 
                                 If Not pdbSave Is Nothing Then
-                                    Dim iRestTimes As Integer = IIf(tbReDispList.Select(strReDispList)(currow).Item("pres_redispense_times").ToString.Trim = "", 0, tbReDispList.Select(strReDispList)(currow).Item("pres_redispense_times"))
-                                    iRestTimes = iRestTimes + dvPres(i).Item("pres_day")
-                                    If pdbSave.bExNonQuery(clsSQL.redispense_updateRedispList(tbReDispList.Select(strReDispList)(currow).Item("pres_id").ToString.Trim, iRestTimes), True, "", "tcma") = False Then
+                                    Dim iUsedTimes As Integer = IIf(tbReDispList.Select(strReDispFilter)(currow).Item("pres_redispense_times").ToString.Trim = "", 0, tbReDispList.Select(strReDispFilter)(currow).Item("pres_redispense_times"))
+                                    iUsedTimes = iUsedTimes + dvPres(i).Item("pres_day")
+                                    If pdbSave.bExNonQuery(clsSQL.redispense_updateRedispList(tbReDispList.Select(strReDispFilter)(currow).Item("pres_id").ToString.Trim, iUsedTimes), True, "", "tcma") = False Then
                                         Return False
                                     End If
 
